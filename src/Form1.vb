@@ -1042,7 +1042,7 @@ DFU_ERROR:
                     ' Check if this a Firmware upgrade file
                     FileStream2.Seek(-8, SeekOrigin.End)
                     myStr = New String(myBR.ReadChars(3))
-                    If (myStr <> "GARRETRA") Then GoTo ExitGarretra2Firmware
+                    If (myStr <> "GAR") Then GoTo ExitGarretra2Firmware
 
                 End Using
 

@@ -6,6 +6,7 @@ Public Class Form1Tests
     Implements IDisposable
 
     Private ReadOnly memory As String = Path.GetTempFileName()
+    Private ReadOnly firmware As String = Path.GetTempFileName()
     Private ReadOnly form As New Form1()
 
     Public Sub New()
@@ -17,10 +18,59 @@ Public Class Form1Tests
     Public Sub Dispose() Implements IDisposable.Dispose
         form.Dispose()
         File.Delete(memory)
+        File.Delete(firmware)
     End Sub
 
     Private Sub Raise(ByVal handler As String, ByVal e As EventArgs)
         GetType(Form1).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {form, e})
+    End Sub
+
+    ''' <summary>
+    ''' Writes a firmware file in the layout OpenFileDialog1_FileOk and BUpgrade_Click read, sealed
+    ''' with its CRC-32, and names it in the dialog.
+    ''' </summary>
+    Private Sub WriteFirmware(ByVal device As String, ByVal address As Integer, ByVal data As Byte())
+        Dim body As New MemoryStream()
+        Dim writer As New BinaryWriter(body)
+        writer.Write("SASLT".ToCharArray())
+        body.Position = 11
+        writer.Write(device.ToCharArray())
+        body.Position = 22
+        writer.Write("Board 7".ToCharArray())
+        body.Position = 285
+        writer.Write(address)
+        writer.Write(data.Length)
+        writer.Write(data)
+        writer.Write(CUShort(&H1695))
+        writer.Write(CShort(0))
+        writer.Write("GAR".ToCharArray())
+        writer.Write(CByte(12))
+        writer.Write(New CRC32().GetCrc32(New MemoryStream(body.ToArray())))
+        File.WriteAllBytes(firmware, body.ToArray())
+        form.OpenFileDialog1.FileName = firmware
+    End Sub
+
+    <Fact>
+    Public Sub OpenFileShowsTheProductNameOfAValidFile()
+        WriteFirmware("SASTAR", &H8004000, New Byte(99) {})
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Assert.Equal("GARRETRA file named:   'Board 7'   is opened !!", form.myStatusi.Text)
+        Assert.Equal(&H340BC6D9, New CRC32().GetCrc32(New MemoryStream(Text.Encoding.ASCII.GetBytes("123456789"))))
+    End Sub
+
+    <Fact>
+    Public Sub OpenFileRefusesADamagedFileAndAWrongMarker()
+        WriteFirmware("SASTAR", &H8004000, New Byte(99) {})
+        Dim bytes As Byte() = File.ReadAllBytes(firmware)
+        bytes(300) = 1
+        File.WriteAllBytes(firmware, bytes)
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Assert.Equal("This file is incorrect", form.myStatusi.Text)
+
+        form.myStatusi.Text = ""
+        WriteFirmware("SASTAX", &H8004000, New Byte(99) {})
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Assert.Equal("This file is incorrect", form.myStatusi.Text)
     End Sub
 
     <Fact>
