@@ -74,6 +74,37 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub UpgradeErasesAndWritesEachPacketAtTheAddressSent()
+        Dim data(2999) As Byte
+        Dim random As New Random(7)
+        random.NextBytes(data)
+        WriteFirmware("SASTAR", &H8004000, data)
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Raise("FindUSB_DFU_Tick", EventArgs.Empty)
+        Raise("BUpgrade_Click", EventArgs.Empty)
+
+        Assert.Equal("Firmware upgraded successfully !", form.myStatusi.Text)
+        Assert.Equal(form.ProgressBar1.Maximum, form.ProgressBar1.Value)
+        ' Two 2 KB pages erased; packets of 1010, 1010 and 980 bytes, each 1008 bytes after the last.
+        Dim expected As Byte() = Enumerable.Repeat(CByte(&HFF), 4096).ToArray()
+        For packet As Integer = 0 To 2
+            Array.Copy(data, packet * 1010, expected, packet * 1008, Math.Min(1010, 3000 - packet * 1010))
+        Next
+        Assert.Equal(expected, File.ReadAllBytes(memory).Skip(&H4000).Take(4096))
+    End Sub
+
+    <Fact>
+    Public Sub UpgradeBeyondTheDeviceMemoryEndsInErrorAndChangesNothing()
+        WriteFirmware("SASTAR", &H8020000, New Byte(2999) {})
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Raise("FindUSB_DFU_Tick", EventArgs.Empty)
+        Raise("BUpgrade_Click", EventArgs.Empty)
+
+        Assert.Equal("Error", form.myStatusi.Text)
+        Assert.Equal(New Byte(65535) {}, File.ReadAllBytes(memory))
+    End Sub
+
+    <Fact>
     Public Sub DetectionShowsTheDeviceAndEnablesUpgradeOnlyWithAFile()
         Raise("FindUSB_DFU_Tick", EventArgs.Empty)
         Assert.Equal("DFU stand-in device", form.Label2.Text)
