@@ -2,12 +2,16 @@
 Namespace Main
 
     Public Class UsbDeviceFinder
-        Public ReadOnly Vid, Pid As Integer
+        Private ReadOnly vid, pid As Integer
 
         Public Sub New(ByVal vid As Integer, ByVal pid As Integer)
-            Me.Vid = vid
-            Me.Pid = pid
+            Me.vid = vid
+            Me.pid = pid
         End Sub
+
+        Public Function Check(ByVal registry As UsbRegistry) As Boolean
+            Return registry.Vid = vid AndAlso registry.Pid = pid
+        End Function
     End Class
 
     ''' <summary>

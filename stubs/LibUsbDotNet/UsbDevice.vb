@@ -26,7 +26,7 @@ Public Class UsbDevice
     ''' </summary>
     Public Shared Function OpenUsbDevice(ByVal finder As UsbDeviceFinder) As UsbDevice
         For Each registry As UsbRegistry In AllWinUsbDevices
-            If registry.Vid = finder.Vid AndAlso registry.Pid = finder.Pid Then Return New UsbDevice(New DfuDevice())
+            If finder.Check(registry) Then Return New UsbDevice(New DfuDevice())
         Next
         Return Nothing
     End Function
