@@ -718,7 +718,7 @@ Public Class Form1
             End If
 
             ' File.Exists returns False for Nothing, so the button stays disabled until a file has
-            ' been chosen.
+            ' been accepted.
             If (upgradeEnabled And File.Exists(strFilename)) Then
                 BUpgrade.Enabled = True
             Else
@@ -1052,6 +1052,7 @@ DFU_ERROR:
 ' Using blocks by GoTo still disposes them.
 ExitGarretra2Firmware:
                 myStatusi.Text = "This file is incorrect"
+                strFilename = Nothing
             End If
 
         End Using

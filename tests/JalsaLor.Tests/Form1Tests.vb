@@ -66,6 +66,8 @@ Public Class Form1Tests
         File.WriteAllBytes(firmware, bytes)
         Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
         Assert.Equal("This file is incorrect", form.myStatusi.Text)
+        Raise("FindUSB_DFU_Tick", EventArgs.Empty)
+        Assert.False(form.BUpgrade.Enabled)
 
         form.myStatusi.Text = ""
         WriteFirmware("SASTAX", &H8004000, New Byte(99) {})
