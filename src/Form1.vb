@@ -746,6 +746,10 @@ Public Class Form1
     ''' packets, setting the address before each one. Progress goes to ProgressBar1 and myStatusi.
     ''' </summary>
     Private Sub BUpgrade_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BUpgrade.Click
+        ' No detection tick and no second click while the upgrade runs; the tick after it sets the
+        ' button again.
+        FindUSB_DFU.Stop()
+        BUpgrade.Enabled = False
 
         Try
             Dim id As Integer
@@ -836,9 +840,7 @@ Public Class Form1
                                 Index += 2 * ADDRESS
                                 ProgressBar1.Value = Index
                                 ProgressBar1.Refresh()
-                                ' DoEvents keeps the form painting during the loop, but it also
-                                ' lets the 500 ms detection tick run, and that handler can close
-                                ' MyUsbDevice.
+                                ' DoEvents keeps the form painting during the loop.
                                 Application.DoEvents()
                             Else
                                 code = Integer.MaxValue
@@ -993,6 +995,8 @@ DFU_ERROR:
             Catch ex2 As Exception
 
             End Try
+        Finally
+            FindUSB_DFU.Start()
         End Try
     End Sub
 

@@ -83,10 +83,15 @@ Public Class Form1Tests
         WriteFirmware("SASTAR", &H8004000, data)
         Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
         Raise("FindUSB_DFU_Tick", EventArgs.Empty)
+        Dim startableWhileRunning As Boolean = True
+        AddHandler form.myStatusi.TextChanged,
+            Sub() If form.myStatusi.Text = "Firmware is upgrading ..." Then startableWhileRunning = form.BUpgrade.Enabled OrElse form.FindUSB_DFU.Enabled
         Raise("BUpgrade_Click", EventArgs.Empty)
 
         Assert.Equal("Firmware upgraded successfully !", form.myStatusi.Text)
         Assert.Equal(form.ProgressBar1.Maximum, form.ProgressBar1.Value)
+        Assert.False(startableWhileRunning)
+        Assert.True(form.FindUSB_DFU.Enabled)
         ' Two 2 KB pages erased; packets of 1010, 1010 and 980 bytes, each 1008 bytes after the last.
         Dim expected As Byte() = Enumerable.Repeat(CByte(&HFF), 4096).ToArray()
         For packet As Integer = 0 To 2
