@@ -981,6 +981,7 @@ Download2:
 DFU_ERROR:
                             code = 255
                             WriteError()
+                            Exit For
                         End If
 
                     Next

@@ -37,7 +37,12 @@ Friend Class DfuDevice
     ''' dfuERROR. A downloaded block waits in dfuDNLOAD_SYNC until the next GETSTATUS carries it out.
     ''' </summary>
     Public Function ControlTransfer(ByVal setup As UsbSetupPacket, ByVal buffer As Byte(), ByVal length As Integer, ByRef transferred As Integer) As Boolean
-        If Not PluggedIn Then Return False
+        ' Unplugged, it answers nothing and loses its state, so it comes back in dfuIDLE.
+        If Not PluggedIn Then
+            state = dfuIDLE
+            status = OK
+            Return False
+        End If
         If setup.Index <> 0 Then Return Stall()
 
         Select Case setup.Request

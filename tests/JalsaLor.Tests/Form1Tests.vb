@@ -101,7 +101,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub UpgradeBeyondTheDeviceMemoryEndsInErrorAndChangesNothing()
+    Public Sub UpgradeEndsInErrorBeyondTheDeviceMemoryAndAtAFailedPacket()
         WriteFirmware("SASTAR", &H8020000, New Byte(2999) {})
         Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
         Raise("FindUSB_DFU_Tick", EventArgs.Empty)
@@ -109,6 +109,24 @@ Public Class Form1Tests
 
         Assert.Equal("Error", form.myStatusi.Text)
         Assert.Equal(New Byte(65535) {}, File.ReadAllBytes(memory))
+
+        ' 257 packets; the device is unplugged during the first one and plugged in again at the error.
+        File.WriteAllBytes(memory, New Byte(262143) {})
+        WriteFirmware("SASTAR", &H8000000, New Byte(256 * 1010) {})
+        Raise("OpenFileDialog1_FileOk", New ComponentModel.CancelEventArgs())
+        Dim unplugged As Boolean = False
+        AddHandler form.myStatusi.TextChanged,
+            Sub()
+                If form.myStatusi.Text = "Firmware is upgrading ..." AndAlso Not unplugged Then
+                    unplugged = True
+                    File.Move(memory, memory & ".unplugged")
+                ElseIf form.myStatusi.Text = "Error" AndAlso unplugged Then
+                    File.Move(memory & ".unplugged", memory)
+                End If
+            End Sub
+        Raise("BUpgrade_Click", EventArgs.Empty)
+
+        Assert.Equal("Error", form.myStatusi.Text)
     End Sub
 
     <Fact>
