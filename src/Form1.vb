@@ -921,10 +921,9 @@ Download2:
                                     If (code = PacketsNum) Then
                                         blocknum = PacketsExtra
                                     End If
-                                    ' ReadBytes returns a new array of exactly blocknum bytes, or
-                                    ' fewer at the end of the file, and tabi now points to it.
-                                    ' Later transfers reuse that array.
-                                    tabi = MyBinaryReader.ReadBytes(blocknum)
+                                    ' The packet is read into tabi, which keeps its 1010 bytes for
+                                    ' the status reads that follow a short last packet.
+                                    MyBinaryReader.Read(tabi, 0, blocknum)
 
                                     ' id goes out as wValue and blocknum as wLength.
                                     If (Download(tabi, id, blocknum)) Then

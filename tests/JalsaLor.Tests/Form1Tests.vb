@@ -77,7 +77,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub UpgradeErasesAndWritesEachPacketAtTheAddressSent()
-        Dim data(2999) As Byte
+        Dim data(3032) As Byte
         Dim random As New Random(7)
         random.NextBytes(data)
         WriteFirmware("SASTAR", &H8004000, data)
@@ -92,10 +92,10 @@ Public Class Form1Tests
         Assert.Equal(form.ProgressBar1.Maximum, form.ProgressBar1.Value)
         Assert.False(startableWhileRunning)
         Assert.True(form.FindUSB_DFU.Enabled)
-        ' Two 2 KB pages erased; packets of 1010, 1010 and 980 bytes, each 1008 bytes after the last.
+        ' Two 2 KB pages erased; packets of 1010, 1010, 1010 and 3 bytes, each 1008 bytes after the last.
         Dim expected As Byte() = Enumerable.Repeat(CByte(&HFF), 4096).ToArray()
-        For packet As Integer = 0 To 2
-            Array.Copy(data, packet * 1010, expected, packet * 1008, Math.Min(1010, 3000 - packet * 1010))
+        For packet As Integer = 0 To 3
+            Array.Copy(data, packet * 1010, expected, packet * 1008, Math.Min(1010, data.Length - packet * 1010))
         Next
         Assert.Equal(expected, File.ReadAllBytes(memory).Skip(&H4000).Take(4096))
     End Sub
