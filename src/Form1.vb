@@ -855,7 +855,7 @@ Public Class Form1
                     Next
 
                     'Check if the Memory is erased 
-                    If (code = TotalPages + 1) Then
+                    If (code = Math.Ceiling(TotalPages / 2)) Then
 
                         AbortToIdle(tabi)
                         myStatusi.Text = "Memory Erased successfully !"
