@@ -1083,29 +1083,29 @@ ExitGarretra2Firmware:
 #Region "DFU Commands "
 
     ''' <summary>
-    ''' Reads the one-byte bState. currentState is taken from toto(0) even when the transfer fails,
+    ''' Reads the one-byte bState. currentState is taken from buffer(0) even when the transfer fails,
     ''' so on False it holds whatever the buffer already had.
     ''' </summary>
-    Private Function GetState(ByRef toto As Byte()) As Boolean
-        GetState = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(5), DFU_GETSTATE, 0, DFU_Interface, 0), toto, 1, transferred)
-        currentState = toto(0)
+    Private Function GetState(ByRef buffer As Byte()) As Boolean
+        GetState = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(5), DFU_GETSTATE, 0, DFU_Interface, 0), buffer, 1, transferred)
+        currentState = buffer(0)
     End Function
 
     ''' <summary>
     ''' Reads the 6-byte DFU status: bStatus, a 3-byte little-endian poll timeout, bState and
     ''' iString.
     ''' </summary>
-    Private Function GetStatus(ByRef toto As Byte()) As Boolean
-        GetStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(3), DFU_GETSTATUS, 0, DFU_Interface, 0), toto, 6, transferred)
+    Private Function GetStatus(ByRef buffer As Byte()) As Boolean
+        GetStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(3), DFU_GETSTATUS, 0, DFU_Interface, 0), buffer, 6, transferred)
 
         If (GetStatus) Then
-            currentState = toto(4)
+            currentState = buffer(4)
 
             ' In the error state, bStatus and the timeout are not used and no wait happens.
             If (currentState <> STATE_dfuERROR) Then
-                currentStatus = toto(0)   'OK
+                currentStatus = buffer(0)   'OK
                 ' Example: bytes &H2C, &H01, &H00 give &H12C = 300 ms.
-                Dim milliseconds As UInt32 = toto(1) + (CUInt(toto(2)) << 8) + (CUInt(toto(3)) << 16)
+                Dim milliseconds As UInt32 = buffer(1) + (CUInt(buffer(2)) << 8) + (CUInt(buffer(3)) << 16)
 
                 ' A wait above 100 ms is shown in a message box, which blocks until it is
                 ' dismissed, before the sleep starts.
@@ -1126,69 +1126,69 @@ ExitGarretra2Firmware:
     ''' <summary>
     ''' Zero-length OUT request that returns the device from the download states to dfuIDLE.
     ''' </summary>
-    Private Function AbortToIdle(ByRef toto As Byte()) As Boolean
-        AbortToIdle = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(6), DFU_ABORT, 0, DFU_Interface, 0), toto, 0, transferred)
+    Private Function AbortToIdle(ByRef buffer As Byte()) As Boolean
+        AbortToIdle = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(6), DFU_ABORT, 0, DFU_Interface, 0), buffer, 0, transferred)
     End Function
 
     ''' <summary>
     ''' Five-byte download with wValue 0: command byte &amp;H21, then the address, low byte first.
     ''' Example: &amp;H12345678 is sent as 21 78 56 34 12.
     ''' </summary>
-    Private Function SetToAddress(ByVal address As UInt32, ByRef toto As Byte()) As Boolean
-        toto(0) = &H21
-        toto(1) = (address >> 0) And &HFF
-        toto(2) = (address >> 8) And &HFF
-        toto(3) = (address >> 16) And &HFF
-        toto(4) = (address >> 24) And &HFF
+    Private Function SetToAddress(ByVal address As UInt32, ByRef buffer As Byte()) As Boolean
+        buffer(0) = &H21
+        buffer(1) = (address >> 0) And &HFF
+        buffer(2) = (address >> 8) And &HFF
+        buffer(3) = (address >> 16) And &HFF
+        buffer(4) = (address >> 24) And &HFF
 
-        SetToAddress = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), toto, 5, transferred)
+        SetToAddress = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
     End Function
 
     ''' <summary>
     ''' Same five-byte layout as SetToAddress, with command byte &amp;H41.
     ''' </summary>
-    Private Function EraseSector(ByVal address As UInt32, ByRef toto As Byte()) As Boolean
+    Private Function EraseSector(ByVal address As UInt32, ByRef buffer As Byte()) As Boolean
         'Set the address 
-        toto(0) = &H41  'command is erasure of page 
-        toto(1) = (address >> 0) And &HFF
-        toto(2) = (address >> 8) And &HFF
-        toto(3) = (address >> 16) And &HFF
-        toto(4) = (address >> 24) And &HFF
+        buffer(0) = &H41  'command is erasure of page 
+        buffer(1) = (address >> 0) And &HFF
+        buffer(2) = (address >> 8) And &HFF
+        buffer(3) = (address >> 16) And &HFF
+        buffer(4) = (address >> 24) And &HFF
 
-        EraseSector = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), toto, 5, transferred)
+        EraseSector = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
     End Function
 
-    Private Function ClearStatus(ByRef toto As Byte()) As Boolean
-        ClearStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(4), DFU_CLRSTATUS, 0, DFU_Interface, 0), toto, 0, transferred)
+    Private Function ClearStatus(ByRef buffer As Byte()) As Boolean
+        ClearStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(4), DFU_CLRSTATUS, 0, DFU_Interface, 0), buffer, 0, transferred)
     End Function
 
     ''' <summary>
     ''' A zero-length download followed by one status read; True only if both transfers succeed.
     ''' </summary>
-    Private Function Manifest(ByRef toto As Byte()) As Boolean
-        Manifest = Download(toto, 0, 0)
+    Private Function Manifest(ByRef buffer As Byte()) As Boolean
+        Manifest = Download(buffer, 0, 0)
         If (Manifest) Then
-            Manifest = GetStatus(toto)
+            Manifest = GetStatus(buffer)
         End If
     End Function
 
     ''' <summary>
-    ''' wBlocknum goes out as wValue, and wLength bytes are taken from the start of toto.
+    ''' wBlocknum goes out as wValue, and wLength bytes are taken from the start of buffer.
     ''' </summary>
-    Private Function Download(ByRef toto As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
-        Download = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, wBlocknum, DFU_Interface, 0), toto, wLength, transferred)
+    Private Function Download(ByRef buffer As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
+        Download = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
     End Function
 
     ''' <summary>
     ''' transferred holds the number of bytes actually received, which bounds the hex loop.
     ''' </summary>
-    Private Function Upload(ByRef toto As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
+    Private Function Upload(ByRef buffer As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
         Dim uploaded As Boolean
-        uploaded = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(2), DFU_UPLOAD, wBlocknum, DFU_Interface, 0), toto, wLength, transferred)
+        uploaded = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(2), DFU_UPLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
 
         Dim myStr As String = ""
         For i As Integer = 0 To transferred - 1
-            myStr = myStr + toto(i).ToString("X2")
+            myStr = myStr + buffer(i).ToString("X2")
         Next
     End Function
 
