@@ -1087,7 +1087,7 @@ ExitGarretra2Firmware:
     ''' so on False it holds whatever the buffer already had.
     ''' </summary>
     Private Function GetState(ByRef buffer As Byte()) As Boolean
-        GetState = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(5), DFU_GETSTATE, 0, DFU_Interface, 0), buffer, 1, transferred)
+        GetState = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_GETSTATE), DFU_GETSTATE, 0, DFU_Interface, 0), buffer, 1, transferred)
         currentState = buffer(0)
     End Function
 
@@ -1096,7 +1096,7 @@ ExitGarretra2Firmware:
     ''' iString.
     ''' </summary>
     Private Function GetStatus(ByRef buffer As Byte()) As Boolean
-        GetStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(3), DFU_GETSTATUS, 0, DFU_Interface, 0), buffer, 6, transferred)
+        GetStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_GETSTATUS), DFU_GETSTATUS, 0, DFU_Interface, 0), buffer, 6, transferred)
 
         If (GetStatus) Then
             currentState = buffer(4)
@@ -1127,7 +1127,7 @@ ExitGarretra2Firmware:
     ''' Zero-length OUT request that returns the device from the download states to dfuIDLE.
     ''' </summary>
     Private Function AbortToIdle(ByRef buffer As Byte()) As Boolean
-        AbortToIdle = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(6), DFU_ABORT, 0, DFU_Interface, 0), buffer, 0, transferred)
+        AbortToIdle = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_ABORT), DFU_ABORT, 0, DFU_Interface, 0), buffer, 0, transferred)
     End Function
 
     ''' <summary>
@@ -1141,7 +1141,7 @@ ExitGarretra2Firmware:
         buffer(3) = (address >> 16) And &HFF
         buffer(4) = (address >> 24) And &HFF
 
-        SetToAddress = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
+        SetToAddress = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_DNLOAD), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
     End Function
 
     ''' <summary>
@@ -1155,11 +1155,11 @@ ExitGarretra2Firmware:
         buffer(3) = (address >> 16) And &HFF
         buffer(4) = (address >> 24) And &HFF
 
-        EraseSector = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
+        EraseSector = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_DNLOAD), DFU_DNLOAD, 0, DFU_Interface, 0), buffer, 5, transferred)
     End Function
 
     Private Function ClearStatus(ByRef buffer As Byte()) As Boolean
-        ClearStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(4), DFU_CLRSTATUS, 0, DFU_Interface, 0), buffer, 0, transferred)
+        ClearStatus = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_CLRSTATUS), DFU_CLRSTATUS, 0, DFU_Interface, 0), buffer, 0, transferred)
     End Function
 
     ''' <summary>
@@ -1176,7 +1176,7 @@ ExitGarretra2Firmware:
     ''' wBlocknum goes out as wValue, and wLength bytes are taken from the start of buffer.
     ''' </summary>
     Private Function Download(ByRef buffer As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
-        Download = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(1), DFU_DNLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
+        Download = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_DNLOAD), DFU_DNLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
     End Function
 
     ''' <summary>
@@ -1184,7 +1184,7 @@ ExitGarretra2Firmware:
     ''' </summary>
     Private Function Upload(ByRef buffer As Byte(), ByVal wBlocknum As Integer, ByVal wLength As Integer) As Boolean
         Dim uploaded As Boolean
-        uploaded = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(2), DFU_UPLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
+        uploaded = MyUsbDevice.ControlTransfer(New UsbSetupPacket(bmRequest(DFU_UPLOAD), DFU_UPLOAD, wBlocknum, DFU_Interface, 0), buffer, wLength, transferred)
 
         Dim myStr As String = ""
         For i As Integer = 0 To transferred - 1
