@@ -753,16 +753,16 @@ Public Class Form1
 
         Try
             Dim id As Integer
-            Dim blocknum As UInt32
+            Dim packetSize As UInt32
             id = 2                          'transfer ID for dfu = 2
-            ' Bytes per data packet; this also sizes tabi, the buffer shared by all control
-            ' transfers below.
-            blocknum = 1010
-            Dim PacketsNum, PacketsExtra, ElementLength, Index, TotalPages, Buffer, ADDRESS As UInt32
+            ' Bytes per data packet; this also sizes buffer, which all the control
+            ' transfers below use.
+            packetSize = 1010
+            Dim PacketsNum, PacketsExtra, ElementLength, Index, TotalPages, Address, PageSize As UInt32
             ' 1024-byte page size, used for the page count and the erase step.
-            ADDRESS = &H400
-            ' VB takes the upper bound here, so tabi holds 1010 bytes.
-            Dim tabi(blocknum - 1) As Byte
+            PageSize = &H400
+            ' VB takes the upper bound here, so buffer holds 1010 bytes.
+            Dim buffer(packetSize - 1) As Byte
             Dim code As Integer = 0
             Dim myByteArray(513) As Byte
 
@@ -771,46 +771,46 @@ Public Class Form1
 
                     ' The element start address and length are two little-endian Int32 values at a
                     ' fixed offset. The data that follows starts at byte 293 (285 + 4 + 4), which
-                    ' is where ReadBytes in the download loop reads from.
+                    ' is where the download loop reads from.
                     FileStream.Seek(285, SeekOrigin.Begin)
 
                     ElementAddress = MyBinaryReader.ReadInt32()
                     ElementLength = MyBinaryReader.ReadInt32()
 
-                    Buffer = ElementAddress
+                    Address = ElementAddress
                     ' Example: a length of 3000 gives PacketsNum 2 and PacketsExtra 980, so the
                     ' loop sends 1010, 1010 and 980 bytes.
-                    PacketsNum = ElementLength \ blocknum
-                    PacketsExtra = ElementLength Mod blocknum
+                    PacketsNum = ElementLength \ packetSize
+                    PacketsExtra = ElementLength Mod packetSize
                     ' Pages are rounded up: 3000 bytes gives 2 full pages plus one partial, so 3.
-                    TotalPages = (ElementLength \ ADDRESS) + IIf((ElementLength Mod ADDRESS) > 0, 1, 0)
+                    TotalPages = (ElementLength \ PageSize) + IIf((ElementLength Mod PageSize) > 0, 1, 0)
 
                     ' When the length divides evenly, the last full packet becomes the remainder,
                     ' so the final packet is never zero bytes. Example: 2020 gives PacketsNum 1
                     ' and PacketsExtra 1010, so two packets of 1010.
                     If (PacketsExtra = 0) Then
                         PacketsNum = PacketsNum - 1
-                        PacketsExtra = blocknum
+                        PacketsExtra = packetSize
                     End If
 
-                    ProgressBar1.Maximum = (TotalPages * ADDRESS) + 1
+                    ProgressBar1.Maximum = (TotalPages * PageSize) + 1
 
                     'Check DFU Mode
                     Do
                         ' Loop until the device reports dfuIDLE. An error state is cleared, any
                         ' other state is aborted, and a failed GetState leaves through
                         ' No_VALID_MODE.
-                        If (Not GetState(tabi)) Then GoTo No_VALID_MODE
+                        If (Not GetState(buffer)) Then GoTo No_VALID_MODE
 
                         If (currentState = STATE_dfuERROR) Then    ' Error occured
-                            If (Not ClearStatus(tabi)) Then        'Try to reset to be ready for reprogramming
+                            If (Not ClearStatus(buffer)) Then      'Try to reset to be ready for reprogramming
                                 WriteError()
                                 Exit Sub
                             End If
                         ElseIf (currentState = STATE_dfuIDLE) Then  'Ready to start, DFU mode
                             Exit Do
                         Else
-                            AbortToIdle(tabi)
+                            AbortToIdle(buffer)
                         End If
                     Loop
 
@@ -824,7 +824,7 @@ Public Class Form1
 
                     ' The page count is rounded up to an even number because each erase covers two
                     ' pages. 3 pages gives 4 * 1024 + 1 = 4097.
-                    ProgressBar1.Maximum = ((TotalPages + TotalPages Mod 2) * ADDRESS) + 1
+                    ProgressBar1.Maximum = ((TotalPages + TotalPages Mod 2) * PageSize) + 1
 
                     ' One erase command per two pages. 3 pages gives code 0 to 1, so two commands:
                     ' one at ElementAddress and one 2048 bytes above it.
@@ -832,12 +832,12 @@ Public Class Form1
                         ' An erase counts as done only if the device reports dnBUSY and then
                         ' dnLOAD_IDLE. Each GetStatus waits out the device's poll timeout before
                         ' returning.
-                        If (EraseSector(Buffer, tabi)) Then
+                        If (EraseSector(Address, buffer)) Then
                             'Increment 2 pages (2x 1024 Bytes)
 
-                            If (GetStatus(tabi) AndAlso (currentState = STATE_dfuDNBUSY) AndAlso GetStatus(tabi) AndAlso currentState = STATE_dfuDNLOAD_IDLE) Then
-                                Buffer += 2 * ADDRESS
-                                Index += 2 * ADDRESS
+                            If (GetStatus(buffer) AndAlso (currentState = STATE_dfuDNBUSY) AndAlso GetStatus(buffer) AndAlso currentState = STATE_dfuDNLOAD_IDLE) Then
+                                Address += 2 * PageSize
+                                Index += 2 * PageSize
                                 ProgressBar1.Value = Index
                                 ProgressBar1.Refresh()
                                 ' DoEvents keeps the form painting during the loop.
@@ -857,7 +857,7 @@ Public Class Form1
                     'Check if the Memory is erased 
                     If (code = Math.Ceiling(TotalPages / 2)) Then
 
-                        AbortToIdle(tabi)
+                        AbortToIdle(buffer)
                         myStatusi.Text = "Memory Erased successfully !"
                         StatusStrip1.Refresh()
                     End If
@@ -876,24 +876,24 @@ No_VALID_MODE:
                     Exit Sub
 
 Download2:
-                    ' Buffer is moved back to the element start because the erase loop advanced it
+                    ' Address is moved back to the element start because the erase loop advanced it
                     ' past the range.
                     id = 2
-                    blocknum = 1010
-                    Buffer = ElementAddress
+                    packetSize = 1010
+                    Address = ElementAddress
 
                     'Check DFU Mode
                     Do
-                        If (Not GetState(tabi)) Then GoTo No_VALID_MODE
+                        If (Not GetState(buffer)) Then GoTo No_VALID_MODE
 
                         If (currentState = STATE_dfuERROR) Then    ' Error occured
                             ' Unlike the erase-phase check, the ClearStatus result is not checked
                             ' here; the state is simply read again.
-                            ClearStatus(tabi)                      'Try to reset to be ready for reprogramming
+                            ClearStatus(buffer)                    'Try to reset to be ready for reprogramming
                         ElseIf (currentState = STATE_dfuIDLE) Then  'Ready to start, DFU mode
                             Exit Do
                         Else
-                            AbortToIdle(tabi)
+                            AbortToIdle(buffer)
                         End If
                     Loop
 
@@ -904,58 +904,58 @@ Download2:
                     ProgressBar1.Value = Index
                     ' This equals ElementLength even after the adjustment above: 2020 gives 1 *
                     ' 1010 + 1010.
-                    ProgressBar1.Maximum = PacketsNum * blocknum + PacketsExtra
+                    ProgressBar1.Maximum = PacketsNum * packetSize + PacketsExtra
                     ' PacketsNum + 1 iterations; the last one sends PacketsExtra bytes.
                     For code = 0 To PacketsNum
 
                         ' The address is sent before every packet, and every packet goes out with
                         ' the same block number id, so each packet's position is set only by this
                         ' command and not by a changing block number.
-                        If (SetToAddress(Buffer, tabi)) Then
+                        If (SetToAddress(Address, buffer)) Then
 
                             myStatusi.Text = "Firmware is upgrading ..."
                             StatusStrip1.Refresh()
 
-                            If (GetStatus(tabi) AndAlso (currentState = STATE_dfuDNBUSY)) Then
-                                If (GetStatus(tabi) AndAlso (currentState = STATE_dfuDNLOAD_IDLE)) Then
+                            If (GetStatus(buffer) AndAlso (currentState = STATE_dfuDNBUSY)) Then
+                                If (GetStatus(buffer) AndAlso (currentState = STATE_dfuDNLOAD_IDLE)) Then
                                     If (code = PacketsNum) Then
-                                        blocknum = PacketsExtra
+                                        packetSize = PacketsExtra
                                     End If
-                                    ' The packet is read into tabi, which keeps its 1010 bytes for
+                                    ' The packet is read into buffer, which keeps its 1010 bytes for
                                     ' the status reads that follow a short last packet.
-                                    MyBinaryReader.Read(tabi, 0, blocknum)
+                                    MyBinaryReader.Read(buffer, 0, packetSize)
 
-                                    ' id goes out as wValue and blocknum as wLength.
-                                    If (Download(tabi, id, blocknum)) Then
+                                    ' id goes out as wValue and packetSize as wLength.
+                                    If (Download(buffer, id, packetSize)) Then
                                         'Increment Packet Size of the code 
-                                        Buffer = Buffer + blocknum - 2 'Increament to  blocknum but the first byte (Content the Command 1010) is send as 1011 !!!! So the Address start with 2 bytes Offset 1011  and 1012 looses one byte 
-                                        Index += blocknum
+                                        Address = Address + packetSize - 2 'Increament to  packetSize but the first byte (Content the Command 1010) is send as 1011 !!!! So the Address start with 2 bytes Offset 1011  and 1012 looses one byte 
+                                        Index += packetSize
 
                                         ProgressBar1.Value = Index
                                         ProgressBar1.Refresh()
                                         Application.DoEvents()
 
-                                        If (GetStatus(tabi)) Then
+                                        If (GetStatus(buffer)) Then
                                             If (currentState = STATE_dfuDNBUSY) Then
-                                                If (Not GetStatus(tabi)) Then GoTo DFU_ERROR
+                                                If (Not GetStatus(buffer)) Then GoTo DFU_ERROR
                                                 If (currentState = STATE_dfuDNLOAD_IDLE) Then
                                                     ' After dnBUSY and then dnLOAD_IDLE, the device is
                                                     ' sent back to dfuIDLE before the next packet's
                                                     ' address is set.
-                                                    AbortToIdle(tabi)
+                                                    AbortToIdle(buffer)
                                                 End If
                                             End If
 
                                             If (code = PacketsNum) Then
                                                 'End of Download
-                                                GetStatus(tabi)
-                                                GetStatus(tabi)
+                                                GetStatus(buffer)
+                                                GetStatus(buffer)
 
                                                 ' A DFU_DNLOAD with wLength 0 tells the device the
                                                 ' download is complete and starts manifestation.
-                                                Download(tabi, 0, 0)
+                                                Download(buffer, 0, 0)
 
-                                                GetStatus(tabi)
+                                                GetStatus(buffer)
                                                 myStatusi.Text = "Firmware upgraded successfully !"
                                                 StatusStrip1.Refresh()
 
