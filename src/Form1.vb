@@ -675,8 +675,7 @@ Public Class Form1
                     MyUsbDevice = UsbDevice.OpenUsbDevice(MyUsbFinder)
 
                     If MyUsbDevice.IsOpen Then
-                        Dim product As String = MyUsbDevice.Info.ProductString
-                        Label2.Text = product
+                        Label2.Text = MyUsbDevice.Info.ProductString
                         upgradeEnabled = True
                         Label2.ForeColor = Color.Green
                     Else
@@ -764,7 +763,6 @@ Public Class Form1
             ' VB takes the upper bound here, so buffer holds 1010 bytes.
             Dim buffer(packetSize - 1) As Byte
             Dim code As Integer = 0
-            Dim myByteArray(513) As Byte
 
             Using FileStream = New FileStream(strFilename, FileMode.Open, FileAccess.Read)
                 Using MyBinaryReader = New BinaryReader(FileStream)
@@ -1005,7 +1003,6 @@ DFU_ERROR:
     ''' below match; only then is the product name shown.
     ''' </summary>
     Private Sub OpenFileDialog1_FileOk(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles OpenFileDialog1.FileOk
-        Dim CRCReturned As Integer
         Dim CRC As New CRC32
         Dim Garretra2Firmware As Boolean = False
 
@@ -1014,8 +1011,7 @@ DFU_ERROR:
 
         'Exclude the CRC from the Verification of the integrity 
         Using FileStream2 = New FileStream(strFilename, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
-            CRCReturned = CRC.GetCrc32(FileStream2)
-            If CRCReturned = 0 Then
+            If CRC.GetCrc32(FileStream2) = 0 Then
                 Dim myStr As String
                 ' Check if this file is a GARRETRA firmware
 
@@ -1037,11 +1033,8 @@ DFU_ERROR:
 
                     'Check if this file is not corrupted 
                     FileStream2.Seek(-12, SeekOrigin.End)
-                    Dim headerSize As UInt32
-                    headerSize = myBR.ReadUInt16()
-
                     ' The UInt16 twelve bytes before the end must equal this fixed value.
-                    If (headerSize <> &H1695) Then GoTo ExitGarretra2Firmware
+                    If (myBR.ReadUInt16() <> &H1695) Then GoTo ExitGarretra2Firmware
 
                     ' Check if this a Firmware upgrade file
                     FileStream2.Seek(-8, SeekOrigin.End)
@@ -1062,7 +1055,6 @@ ExitGarretra2Firmware:
         End Using
 
         If (Garretra2Firmware) Then
-            Dim lastSlash = strFilename.LastIndexOf("\"c)
             Dim productName As String
 
             'Display the Product name
