@@ -92,7 +92,7 @@ Friend Class DfuDevice
         ElseIf block(0) = &H21 Then
             pointer = BitConverter.ToUInt32(block, 1)
         ElseIf block(0) = &H41 Then
-            Store(BitConverter.ToUInt32(block, 1) And Not CLng(PageSize - 1), Enumerable.Repeat(CByte(&HFF), PageSize).ToArray())
+            Store(BitConverter.ToUInt32(block, 1) And Not (PageSize - 1), Enumerable.Repeat(CByte(&HFF), PageSize).ToArray())
         Else
             Fail(errUnknown)
         End If
